@@ -1,4 +1,4 @@
-' Usage: mono Ejemplo.exe codEmpresa codEmpleado desde hasta (dates as yyyy-MM-dd)
+' Usage: mono Ejemplo.exe codEmpresa codVendedor desde hasta (dates as yyyy-MM-dd)
 Module Program
     Sub Main(a As String())
         Dim h As New SentHistoricoVendedor.HistoricoVendedor

@@ -123,8 +123,8 @@ Public Class HistoricoVendedor
             ' 10/04 through the @desde test. Entries with a NULL end date can match only when
             ' their start falls between @desde and @hasta.
             sql = " SELECT FECHAVIGENCIADESDE, FECHAVIGENCIAHASTA " & _
-                  " FROM HISTORICOSUCURSAL " & _
-                  " WHERE(CODEMPLEADO = " & codigo & ") " & _
+                  " FROM HISTORICOVENDEDOR " & _
+                  " WHERE(CODVENDEDOR = " & codigo & ") " & _
                   " AND ((@desde >= FECHAVIGENCIADESDE AND  @hasta <= FECHAVIGENCIAHASTA) " & _
                   " OR(@desde BETWEEN FECHAVIGENCIADESDE AND FECHAVIGENCIAHASTA) /* FECHAINICIO*/ " & _
                   " OR(@hasta BETWEEN FECHAVIGENCIADESDE AND FECHAVIGENCIAHASTA)/* FECHAFIN*/ " & _
@@ -159,8 +159,8 @@ Public Class HistoricoVendedor
             ser.Cerrar(sqlc)
         End Try
 
-        ' Reached only after an exception, so a failed check also returns False.
-        Return False
+        ' Reached only after an exception: a failed check is not taken as free of overlaps.
+        Return True
 
     End Function
 

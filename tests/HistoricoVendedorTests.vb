@@ -19,10 +19,10 @@ Public Class HistoricoVendedorTests
     End Sub
 
     <Fact> Sub validarfechaingresada_DiceSiElRangoSeSolapa()
-        Assert.True(h.validarfechaingresada(7, "2024-03-15", "2024-04-10", 1))
-        Assert.False(h.validarfechaingresada(7, "2024-04-15", "2024-05-20", 1)) ' May's entry is company 2's
-        Assert.True(h.validarfechaingresada(7, "2024-03-31", "2024-04-05", 1)) ' touches an end
-        Assert.True(h.validarfechaingresada(7, "2024-05-15", "2024-06-15", 1)) ' an open entry starts inside
-        Assert.True(h.validarfechaingresada(7, "2024-04-15", Nothing, 1)) ' no hasta: sent as ''
+        Assert.True(h.validarfechaingresada(2, "2024-03-15", "2024-04-10", 1))
+        Assert.False(h.validarfechaingresada(2, "2024-04-15", "2024-05-20", 1)) ' May's entry is company 2's
+        Assert.True(h.validarfechaingresada(2, "2024-03-31", "2024-04-05", 1)) ' touches an end
+        Assert.True(h.validarfechaingresada(2, "2024-05-15", "2024-06-15", 1)) ' an open entry starts inside
+        Assert.True(h.validarfechaingresada(2, "2024-04-15", Nothing, 1)) ' no hasta: sent as ''
     End Sub
 End Class
