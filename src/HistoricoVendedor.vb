@@ -25,7 +25,7 @@ Public Class HistoricoVendedor
         Dim test As String
         For Each queryObj As ManagementObject In New ManagementObjectSearcher(sqlMAC).Get()
             test = CStr(queryObj.Item("MacAddress"))
-            If test Is Nothing = False Then
+            If test IsNot Nothing Then
 
                 Return test
 
