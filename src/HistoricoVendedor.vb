@@ -22,12 +22,12 @@ Public Class HistoricoVendedor
     ''' </summary>
     Private Shared Function GetMacAddress() As String
         Dim sqlMAC As String = "SELECT * FROM Win32_NetworkAdapterConfiguration where IPEnabled = true"
-        Dim test As String
+        Dim mac As String
         For Each queryObj As ManagementObject In New ManagementObjectSearcher(sqlMAC).Get()
-            test = CStr(queryObj.Item("MacAddress"))
-            If test IsNot Nothing Then
+            mac = CStr(queryObj.Item("MacAddress"))
+            If mac IsNot Nothing Then
 
-                Return test
+                Return mac
 
             End If
         Next
