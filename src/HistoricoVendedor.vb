@@ -114,8 +114,6 @@ Public Class HistoricoVendedor
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        Dim sal As String = 0
-
         Try
 
             ' Reports an overlap when the new range shares any day with an entry, ends
